@@ -181,7 +181,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             ' sides.
             Me.Top = Me.Top - CInt(Me.Height * 0.05)
             Me.Height = Me.Height * 1.1
-            Me.Left = Me.Left - CInt(Me.Left * 0.05)
+            Me.Left = Me.Left - CInt(Me.Width * 0.05)
             Me.Width = Me.Width * 1.1
 
             ' The window is kept 50 pixels smaller than the screen and at least 20 pixels from the
@@ -431,7 +431,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         PictureBox1.Height = Me.Height - ysai
 
         Dim ext As String = Mid(picfile, InStrRev(picfile, "."))
-        fpath = Strings.Left(picfile, InStrRev(picfile, "\"))
+        fpath = Strings.Left(picfile, InStrRev(picfile, IO.Path.DirectorySeparatorChar))
 
 
         ' A three-letter pattern such as *.jpg also matches extensions that only begin with it,
@@ -450,6 +450,13 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         SizeOptimaze()
         SizeOptimazeMode = True
         PictureBox1.Visible = True
+    End Sub
+
+    Private Sub PictureFileLoad(ByVal picfile As String)
+        currentImage = New Bitmap(picfile)
+        drawRectangle.Width = CType(Math.Round(currentImage.Width * zoomRatio), Integer)
+        drawRectangle.Height = CType(Math.Round(currentImage.Height * zoomRatio), Integer)
+        PictureBox1.Refresh()
     End Sub
 
     Private Sub Form1_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
