@@ -56,6 +56,7 @@ Public Class ViewerTests
         Key(form, Keys.Oem1)
         AssertShows(form, listing(0))
     End Sub
+
     ''' <summary>The picture's whole width fitted to the box's, as all these pictures fit the tall box.</summary>
     Private Function Fitted(file As String) As Rectangle
         Using picture As New Bitmap(file)
