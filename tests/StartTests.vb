@@ -77,4 +77,3 @@ Public Class StartTests
         Assert.Equal(2, Windows().Length)
     End Sub
 End Class
-

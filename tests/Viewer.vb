@@ -38,11 +38,14 @@ Friend Module Viewer
         form.Show()
         Application.DoEvents()
         RemoveHandler Application.ThreadException, ignore
-        Dim data As New DataObject(DataFormats.FileDrop, New String() {picture})
-        Raise(form.PictureBox1, "OnDragDrop", New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
-        Application.DoEvents()
+        Drop(form, picture)
         Return form
     End Function
+
+    Friend Sub Drop(form As Form1, picture As String)
+        Dim data As New DataObject(DataFormats.FileDrop, New String() {picture})
+        Raise(form.PictureBox1, "OnDragDrop", New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+    End Sub
 
     ''' <summary>Runs xdotool on the test's display, for what the program reads from the display itself.</summary>
     Friend Function Xdotool(arguments As String) As String

@@ -17,7 +17,7 @@ Public Class ViewerTests
     Public Sub DropOpensThePictureAndItsFolder()
         form = Open(listing(2))
         form.ListBox1.Items.Add("old")
-        Raise(form.PictureBox1, "OnDragDrop", New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {listing(3)}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+        Drop(form, listing(3))
 
         Assert.Equal(listing, CType(Field(form, "files"), String()))
         Assert.Contains(listing, Function(f) f.Contains(Path.DirectorySeparatorChar & "sub" & Path.DirectorySeparatorChar))
