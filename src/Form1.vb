@@ -32,7 +32,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
             regDefaultIcon = Registry.ClassesRoot.CreateSubKey(className &
                                                     "\Shell\Open\Command")
-            regDefaultIcon.SetValue("", Application.ExecutablePath & " ""%1""")
+            regDefaultIcon.SetValue("", """" & Application.ExecutablePath & """ ""%1""")
         Catch ex As Exception
             Return False
 
@@ -117,10 +117,11 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
 
     Private Sub SizeOptimaze()
+        If currentImage Is Nothing Then Exit Sub
         Dim kyori As Double
-        ' The aspect ratio is read from the current drawRectangle, so its Width and Height must
-        ' already match the image's proportions and Height must not be zero.
-        kyori = drawRectangle.Width / drawRectangle.Height
+        ' The aspect ratio is read from the image itself, as a zoomed-out drawRectangle can round
+        ' to zero.
+        kyori = currentImage.Width / currentImage.Height
 
         ' Fits the whole image inside the box at its own proportions; a 1.5 ratio in an 800x900
         ' box gives 800x533.
@@ -315,6 +316,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         ' holding the first opens the list, and the Return keeps that press from also stepping
         ' pictures.
         If ((System.Windows.Forms.Control.MouseButtons And System.Windows.Forms.MouseButtons.Left) = System.Windows.Forms.MouseButtons.Left) And ((System.Windows.Forms.Control.MouseButtons And System.Windows.Forms.MouseButtons.Right) = System.Windows.Forms.MouseButtons.Right) Then
+            If files Is Nothing Then Return
             Me.Text = "FloatView (ファイルの一覧を取得中です)"
             ' Lets the title change paint before AddRange, which can take a while on large
             ' folders.
@@ -381,7 +383,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
                 drawRectangle.X = 0
             Else
                 ' Stops the right edge from moving inside the box, so no empty band shows.
-                If (drawRectangle.X < (-CType(Math.Round(currentImage.Width * zoomRatio), Integer) + PictureBox1.Width)) And (PictureBox1.Width < drawRectangle.Width) Then
+                If (PictureBox1.Width < drawRectangle.Width) AndAlso (drawRectangle.X < (-CType(Math.Round(currentImage.Width * zoomRatio), Integer) + PictureBox1.Width)) Then
                     drawRectangle.X = -CType(Math.Round(currentImage.Width * zoomRatio), Integer) + PictureBox1.Width
                 End If
             End If
@@ -390,7 +392,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             If drawRectangle.Y > 0 Then
                 drawRectangle.Y = 0
             Else
-                If (drawRectangle.Y < (-CType(Math.Round(currentImage.Height * zoomRatio), Integer) + PictureBox1.Height)) And (PictureBox1.Height < drawRectangle.Height) Then
+                If (PictureBox1.Height < drawRectangle.Height) AndAlso (drawRectangle.Y < (-CType(Math.Round(currentImage.Height * zoomRatio), Integer) + PictureBox1.Height)) Then
                     drawRectangle.Y = -CType(Math.Round(currentImage.Height * zoomRatio), Integer) + PictureBox1.Height
                 End If
             End If
@@ -461,15 +463,16 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
     Private Sub Form1_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
         'Sizeを変更
+        If currentImage Is Nothing Then Exit Sub
         Dim before As Double
         before = zoomRatio
 
         If e.Delta > 0 Then
-            zoomRatio *= 1.1 * (e.Delta \ 120)
+            zoomRatio *= 1.1 ^ (e.Delta / 120)
         End If
 
         If e.Delta < 0 Then
-            zoomRatio *= 0.9090909090909091 * (Math.Abs(e.Delta) \ 120)
+            zoomRatio *= 0.9090909090909091 ^ (Math.Abs(e.Delta) / 120)
         End If
 
         Dim kyori As Double

@@ -11,7 +11,7 @@ Public Class FileAssociationTests
             End Using
             Assert.Equal(className, Registry.ClassesRoot.OpenSubKey(".fvtest").GetValue(""))
             Assert.Equal("Test pictures", Registry.ClassesRoot.OpenSubKey(className).GetValue(""))
-            Assert.Equal(Application.ExecutablePath & " ""%1""", Registry.ClassesRoot.OpenSubKey(className & "\Shell\Open\Command").GetValue(""))
+            Assert.Equal("""" & Application.ExecutablePath & """ ""%1""", Registry.ClassesRoot.OpenSubKey(className & "\Shell\Open\Command").GetValue(""))
         Finally
             Registry.ClassesRoot.DeleteSubKeyTree(".fvtest", False)
             Registry.ClassesRoot.DeleteSubKeyTree(className, False)

@@ -73,6 +73,8 @@ Public Class ViewerTests
         form = Open(listing(0))
         Assert.Equal(Fitted(listing(0)), Drawn(form))
         Wheel(120)
+        ' A hundred notches out leave the picture no pixels, and Home still fits it.
+        Wheel(-12000)
         Key(form, Keys.Home)
         Assert.Equal(Fitted(listing(0)), Drawn(form))
         Key(form, Keys.Right)
@@ -98,6 +100,11 @@ Public Class ViewerTests
         Mouse(form.PictureBox1, "OnMouseDown", MouseButtons.Left, 5, 5)
         AssertShows(form, listing(0))
         Assert.Equal(after.Size, Drawn(form).Size)
+        ' Two notches in one event zoom out twice, and half a notch zooms in by half a step.
+        Wheel(-240)
+        Assert.InRange(Drawn(form).Width, after.Width / 1.21 - 1, after.Width / 1.21 + 1)
+        Wheel(60)
+        Assert.InRange(Drawn(form).Width, after.Width / 1.21 * Math.Sqrt(1.1) - 1, after.Width / 1.21 * Math.Sqrt(1.1) + 1)
     End Sub
 
     <Fact>
