@@ -62,7 +62,7 @@ Public Class StartTests
         Assert.False(program.HasExited)
         Assert.Equal(SystemColors.Control.ToArgb(), ScreenAt(bounds.X + 3, bounds.Y + 3))
         ' With no picture, the wheel, Home, a middle click, a drag and both buttons leave it running.
-        Xdotool("search --name ^FloatView$ windowfocus --sync mousemove " & bounds.X + 50 & " " & bounds.Y + 50 & " click 4 key Home click 2 mousedown 1 mousemove_relative 20 20 mouseup 1 mousedown 1 sleep 0.3 mousedown 3 mouseup 3 mouseup 1")
+        Xdotool("windowfocus --sync " & Windows()(0) & " mousemove " & bounds.X + 50 & " " & bounds.Y + 50 & " click 4 key Home click 2 mousedown 1 mousemove_relative 20 20 mouseup 1 mousedown 1 sleep 0.3 mousedown 3 mouseup 3 mouseup 1")
         Threading.Thread.Sleep(1500)
         Assert.False(program.HasExited)
     End Sub
