@@ -118,18 +118,18 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
     Private Sub SizeOptimaze()
         If currentImage Is Nothing Then Exit Sub
-        Dim kyori As Double
+        Dim aspectRatio As Double
         ' The aspect ratio is read from the image itself, as a zoomed-out drawRectangle can round
         ' to zero.
-        kyori = currentImage.Width / currentImage.Height
+        aspectRatio = currentImage.Width / currentImage.Height
 
         ' Fits the whole image inside the box at its own proportions; a 1.5 ratio in an 800x900
         ' box gives 800x533.
-        If PictureBox1.Height > PictureBox1.Width / kyori Then
+        If PictureBox1.Height > PictureBox1.Width / aspectRatio Then
             drawRectangle.Width = PictureBox1.Width
-            drawRectangle.Height = PictureBox1.Width / kyori
+            drawRectangle.Height = PictureBox1.Width / aspectRatio
         Else
-            drawRectangle.Width = PictureBox1.Height * kyori
+            drawRectangle.Width = PictureBox1.Height * aspectRatio
             drawRectangle.Height = PictureBox1.Height
         End If
         drawRectangle.X = 0
@@ -142,12 +142,12 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
     End Sub
 
-    Dim ysai As Integer
-    Dim xsai As Integer
+    Dim frameHeight As Integer
+    Dim frameWidth As Integer
     Dim files As String()
     Dim fpath As String
-    Dim nowpoi As Integer
-    Dim chantodown As Boolean
+    Dim currentIndex As Integer
+    Dim listPressed As Boolean
     Dim currentImage As Bitmap
     Dim zoomRatio As Double = 1
     Dim drawRectangle As Rectangle
@@ -200,8 +200,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             If Me.Top < 20 Then
                 Me.Top = 20
             End If
-            PictureBox1.Width = Me.Width - xsai
-            PictureBox1.Height = Me.Height - ysai
+            PictureBox1.Width = Me.Width - frameWidth
+            PictureBox1.Height = Me.Height - frameHeight
 
             PictureBox1.Refresh()
             If SizeOptimazeMode Then SizeOptimaze()
@@ -212,8 +212,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             Me.Height = Me.Height * 0.9090909090909091
             Me.Width = Me.Width * 0.9090909090909091
 
-            PictureBox1.Width = Me.Width - xsai
-            PictureBox1.Height = Me.Height - ysai
+            PictureBox1.Width = Me.Width - frameWidth
+            PictureBox1.Height = Me.Height - frameHeight
 
             PictureBox1.Refresh()
             If SizeOptimazeMode Then SizeOptimaze()
@@ -235,11 +235,11 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
     Private Sub next5pic()
         If files Is Nothing Then Exit Sub
-        nowpoi = nowpoi + 5
+        currentIndex = currentIndex + 5
         ' A step of 5 can pass the end, so this compares with >= and wraps to 0 rather than to the
         ' remainder.
-        If nowpoi >= files.Count Then
-            nowpoi = 0
+        If currentIndex >= files.Count Then
+            currentIndex = 0
             Beep()
         End If
 
@@ -247,37 +247,37 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         ' The box stays hidden while the new picture loads and is refitted, so no frame is painted
         ' at the old rectangle.
         PictureBox1.Visible = False
-        PictureFileLoad(files(nowpoi))
+        PictureFileLoad(files(currentIndex))
         If SizeOptimazeMode Then SizeOptimaze()
         PictureBox1.Visible = True
     End Sub
 
     Private Sub nextpic()
         If files Is Nothing Then Exit Sub
-        nowpoi = nowpoi + 1
-        If nowpoi = files.Count Then
-            nowpoi = 0
+        currentIndex = currentIndex + 1
+        If currentIndex = files.Count Then
+            currentIndex = 0
             Beep()
         End If
 
         PictureBox1.Visible = False
-        PictureFileLoad(files(nowpoi))
+        PictureFileLoad(files(currentIndex))
         If SizeOptimazeMode Then SizeOptimaze()
         PictureBox1.Visible = True
     End Sub
 
     Private Sub prevpic()
         If files Is Nothing Then Exit Sub
-        nowpoi = nowpoi - 1
+        currentIndex = currentIndex - 1
 
         ' Stepping back from the first picture wraps to the last.
-        If nowpoi = -1 Then
-            nowpoi = files.Count - 1
+        If currentIndex = -1 Then
+            currentIndex = files.Count - 1
             Beep()
         End If
 
         PictureBox1.Visible = False
-        PictureFileLoad(files(nowpoi))
+        PictureFileLoad(files(currentIndex))
         If SizeOptimazeMode Then SizeOptimaze()
         PictureBox1.Visible = True
 
@@ -330,9 +330,9 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             ListBox1.Width = PictureBox1.Width
             ListBox1.Height = PictureBox1.Height
             PictureBox1.Visible = False
-            ' Setting this raises SelectedIndexChanged, which does nothing because chantodown is
+            ' Setting this raises SelectedIndexChanged, which does nothing because listPressed is
             ' still False.
-            ListBox1.SelectedIndex = nowpoi
+            ListBox1.SelectedIndex = currentIndex
             ListBox1.Focus()
             Me.Text = "FloatView"
             Return
@@ -407,8 +407,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         PictureBox1.AllowDrop = True
         ' The border and title sizes must be measured from the designer layout before the form is
         ' resized below.
-        xsai = Me.Width - PictureBox1.Width
-        ysai = Me.Height - PictureBox1.Height
+        frameWidth = Me.Width - PictureBox1.Width
+        frameHeight = Me.Height - PictureBox1.Height
         zoomRatio = 1
 
         Me.Height = Int(Screen.PrimaryScreen.Bounds.Height * 0.95)
@@ -429,8 +429,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         PictureBox1.Visible = False
         PictureBox1.SizeMode = PictureBoxSizeMode.Zoom
         PictureFileLoad(picfile)
-        PictureBox1.Width = Me.Width - xsai
-        PictureBox1.Height = Me.Height - ysai
+        PictureBox1.Width = Me.Width - frameWidth
+        PictureBox1.Height = Me.Height - frameHeight
 
         Dim ext As String = Mid(picfile, InStrRev(picfile, "."))
         fpath = Strings.Left(picfile, InStrRev(picfile, IO.Path.DirectorySeparatorChar))
@@ -440,11 +440,11 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         ' such as .jpeg.
         files = IO.Directory.GetFiles(fpath, "*" & ext, System.IO.SearchOption.AllDirectories)
 
-        ' If picfile matches no entry exactly, for instance by letter case, nowpoi keeps its
+        ' If picfile matches no entry exactly, for instance by letter case, currentIndex keeps its
         ' previous value.
         For a = 0 To files.Count - 1
             If picfile = files(a) Then
-                nowpoi = a
+                currentIndex = a
             End If
         Next
 
@@ -475,16 +475,16 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             zoomRatio *= 0.9090909090909091 ^ (Math.Abs(e.Delta) / 120)
         End If
 
-        Dim kyori As Double
-        kyori = zoomRatio / before
+        Dim zoomFactor As Double
+        zoomFactor = zoomRatio / before
 
         drawRectangle.Width = CType(Math.Round(currentImage.Width * zoomRatio), Integer)
         drawRectangle.Height = CType(Math.Round(currentImage.Height * zoomRatio), Integer)
 
         ' Keeps the image point under the box centre fixed while zooming; with X = -100, box width
-        ' 800 and kyori 1.1, the centre point 500 becomes 550, so X becomes -150.
-        drawRectangle.X = -((-drawRectangle.X + PictureBox1.Width \ 2) * kyori - PictureBox1.Width \ 2)
-        drawRectangle.Y = -((-drawRectangle.Y + PictureBox1.Height \ 2) * kyori - PictureBox1.Height \ 2)
+        ' 800 and zoomFactor 1.1, the centre point 500 becomes 550, so X becomes -150.
+        drawRectangle.X = -((-drawRectangle.X + PictureBox1.Width \ 2) * zoomFactor - PictureBox1.Width \ 2)
+        drawRectangle.Y = -((-drawRectangle.Y + PictureBox1.Height \ 2) * zoomFactor - PictureBox1.Height \ 2)
 
 
         '幅or高さをベースに位置をAdjustします(PictureBox1のほうが大きかったら)
@@ -522,28 +522,28 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
     End Sub
 
     Private Sub Form1_ResizeEnd(sender As Object, e As EventArgs) Handles Me.ResizeEnd
-        PictureBox1.Width = Me.Width - xsai
-        PictureBox1.Height = Me.Height - ysai
+        PictureBox1.Width = Me.Width - frameWidth
+        PictureBox1.Height = Me.Height - frameHeight
         ListBox1.Width = PictureBox1.Width
         ListBox1.Height = PictureBox1.Height
     End Sub
 
     Private Sub ListBox1_MouseDown(sender As Object, e As MouseEventArgs) Handles ListBox1.MouseDown
-        chantodown = True
+        listPressed = True
     End Sub
 
     Private Sub ListBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ListBox1.SelectedIndexChanged
         ' Only a selection made after a mouse press in the list loads a picture and closes the
         ' list.
-        If chantodown = False Then
+        If listPressed = False Then
             Exit Sub
         End If
         PictureBox1.Visible = True
         ListBox1.Visible = False
-        nowpoi = ListBox1.SelectedIndex
-        PictureFileLoad(files(nowpoi))
+        currentIndex = ListBox1.SelectedIndex
+        PictureFileLoad(files(currentIndex))
         If SizeOptimazeMode Then SizeOptimaze()
-        chantodown = False
+        listPressed = False
         ' Gives focus back to the form so its key handlers work again.
         Me.Focus()
     End Sub

@@ -21,7 +21,7 @@ Public Class ViewerTests
 
         Assert.Equal(listing, CType(Field(form, "files"), String()))
         Assert.Contains(listing, Function(f) f.Contains(Path.DirectorySeparatorChar & "sub" & Path.DirectorySeparatorChar))
-        Assert.Equal(3, Field(form, "nowpoi"))
+        Assert.Equal(3, Field(form, "currentIndex"))
         Assert.Empty(form.ListBox1.Items)
         AssertShows(form, listing(3))
     End Sub
