@@ -152,9 +152,9 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
     Dim zoomRatio As Double = 1
     Dim drawRectangle As Rectangle
 
-    Dim startingmovaX As Long
-    Dim startingmovaY As Long
-    Dim drugstart As Integer
+    Dim dragOffsetX As Long
+    Dim dragOffsetY As Long
+    Dim dragging As Integer
     Dim SizeOptimazeMode As Boolean
 
     Private Sub Form1_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
@@ -301,7 +301,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
     End Sub
 
     Private Sub PictureBox1_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBox1.MouseUp
-        drugstart = 0
+        dragging = 0
     End Sub
 
     Private Sub PictureBox1_Paint(sender As Object, e As PaintEventArgs) Handles PictureBox1.Paint
@@ -356,9 +356,9 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
             ' Offset between the cursor and the image's top-left corner, so a drag keeps the
             ' grabbed point under the cursor.
-            startingmovaX = e.X - drawRectangle.X
-            startingmovaY = e.Y - drawRectangle.Y
-            drugstart = 1
+            dragOffsetX = e.X - drawRectangle.X
+            dragOffsetY = e.Y - drawRectangle.Y
+            dragging = 1
         End If
 
 
@@ -369,12 +369,12 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         If e.Button = MouseButtons.Left Then
             ' Panning only moves along an axis where the image is larger than the box.
             If PictureBox1.Width < drawRectangle.Width Then
-                drawRectangle.X = e.X - startingmovaX
+                drawRectangle.X = e.X - dragOffsetX
             Else
                 drawRectangle.X = 0
             End If
             If PictureBox1.Height < drawRectangle.Height Then
-                drawRectangle.Y = e.Y - startingmovaY
+                drawRectangle.Y = e.Y - dragOffsetY
             Else
                 drawRectangle.Y = 0
             End If
