@@ -21,7 +21,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
         Dim regExtension As RegistryKey = Nothing
         Dim regClass As RegistryKey = Nothing
-        Dim regDefaultIcon As RegistryKey = Nothing
+        Dim regCommand As RegistryKey = Nothing
 
         Try
             regExtension = Registry.ClassesRoot.CreateSubKey([extension])
@@ -30,9 +30,9 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             regClass = Registry.ClassesRoot.CreateSubKey(className)
             regClass.SetValue("", description)
 
-            regDefaultIcon = Registry.ClassesRoot.CreateSubKey(className &
+            regCommand = Registry.ClassesRoot.CreateSubKey(className &
                                                     "\Shell\Open\Command")
-            regDefaultIcon.SetValue("", """" & Application.ExecutablePath & """ ""%1""")
+            regCommand.SetValue("", """" & Application.ExecutablePath & """ ""%1""")
         Catch ex As Exception
             Return False
 
@@ -43,8 +43,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             If regClass IsNot Nothing Then
                 regClass.Close()
             End If
-            If regDefaultIcon IsNot Nothing Then
-                regDefaultIcon.Close()
+            If regCommand IsNot Nothing Then
+                regCommand.Close()
             End If
         End Try
 
@@ -145,7 +145,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
     Dim frameHeight As Integer
     Dim frameWidth As Integer
     Dim files As String()
-    Dim fpath As String
+    Dim folderPath As String
     Dim currentIndex As Integer
     Dim listPressed As Boolean
     Dim currentImage As Bitmap
@@ -433,12 +433,12 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         PictureBox1.Height = Me.Height - frameHeight
 
         Dim ext As String = Mid(picfile, InStrRev(picfile, "."))
-        fpath = Strings.Left(picfile, InStrRev(picfile, IO.Path.DirectorySeparatorChar))
+        folderPath = Strings.Left(picfile, InStrRev(picfile, IO.Path.DirectorySeparatorChar))
 
 
         ' A three-letter pattern such as *.jpg also matches extensions that only begin with it,
         ' such as .jpeg.
-        files = IO.Directory.GetFiles(fpath, "*" & ext, System.IO.SearchOption.AllDirectories)
+        files = IO.Directory.GetFiles(folderPath, "*" & ext, System.IO.SearchOption.AllDirectories)
 
         ' If picfile matches no entry exactly, for instance by letter case, currentIndex keeps its
         ' previous value.
