@@ -289,7 +289,7 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         Dim aryFileName() As String
         aryFileName = e.Data.GetData(DataFormats.FileDrop, False)
         ' Only the first dropped file is opened.
-        InitialPicLoad(aryFileName(0).ToString)
+        InitialPicLoad(aryFileName(0))
     End Sub
 
     Private Sub PictureBox1_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles PictureBox1.DragEnter
@@ -383,8 +383,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
                 drawRectangle.X = 0
             Else
                 ' Stops the right edge from moving inside the box, so no empty band shows.
-                If (PictureBox1.Width < drawRectangle.Width) AndAlso (drawRectangle.X < (-CType(Math.Round(currentImage.Width * zoomRatio), Integer) + PictureBox1.Width)) Then
-                    drawRectangle.X = -CType(Math.Round(currentImage.Width * zoomRatio), Integer) + PictureBox1.Width
+                If (PictureBox1.Width < drawRectangle.Width) AndAlso (drawRectangle.X < (-CInt(currentImage.Width * zoomRatio) + PictureBox1.Width)) Then
+                    drawRectangle.X = -CInt(currentImage.Width * zoomRatio) + PictureBox1.Width
                 End If
             End If
 
@@ -392,8 +392,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             If drawRectangle.Y > 0 Then
                 drawRectangle.Y = 0
             Else
-                If (PictureBox1.Height < drawRectangle.Height) AndAlso (drawRectangle.Y < (-CType(Math.Round(currentImage.Height * zoomRatio), Integer) + PictureBox1.Height)) Then
-                    drawRectangle.Y = -CType(Math.Round(currentImage.Height * zoomRatio), Integer) + PictureBox1.Height
+                If (PictureBox1.Height < drawRectangle.Height) AndAlso (drawRectangle.Y < (-CInt(currentImage.Height * zoomRatio) + PictureBox1.Height)) Then
+                    drawRectangle.Y = -CInt(currentImage.Height * zoomRatio) + PictureBox1.Height
                 End If
             End If
 
@@ -456,8 +456,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
 
     Private Sub PictureFileLoad(ByVal picfile As String)
         currentImage = New Bitmap(picfile)
-        drawRectangle.Width = CType(Math.Round(currentImage.Width * zoomRatio), Integer)
-        drawRectangle.Height = CType(Math.Round(currentImage.Height * zoomRatio), Integer)
+        drawRectangle.Width = CInt(currentImage.Width * zoomRatio)
+        drawRectangle.Height = CInt(currentImage.Height * zoomRatio)
         PictureBox1.Refresh()
     End Sub
 
@@ -478,8 +478,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
         Dim zoomFactor As Double
         zoomFactor = zoomRatio / before
 
-        drawRectangle.Width = CType(Math.Round(currentImage.Width * zoomRatio), Integer)
-        drawRectangle.Height = CType(Math.Round(currentImage.Height * zoomRatio), Integer)
+        drawRectangle.Width = CInt(currentImage.Width * zoomRatio)
+        drawRectangle.Height = CInt(currentImage.Height * zoomRatio)
 
         ' Keeps the image point under the box centre fixed while zooming; with X = -100, box width
         ' 800 and zoomFactor 1.1, the centre point 500 becomes 550, so X becomes -150.
@@ -494,8 +494,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             If (drawRectangle.X < 0) And (PictureBox1.Width > drawRectangle.Width) Then
                 drawRectangle.X = 0
             Else
-                If (drawRectangle.X < (-CType(Math.Round(currentImage.Width * zoomRatio), Integer) + PictureBox1.Width)) And (PictureBox1.Width < drawRectangle.Width) Then
-                    drawRectangle.X = -CType(Math.Round(currentImage.Width * zoomRatio), Integer) + PictureBox1.Width
+                If (drawRectangle.X < (-CInt(currentImage.Width * zoomRatio) + PictureBox1.Width)) And (PictureBox1.Width < drawRectangle.Width) Then
+                    drawRectangle.X = -CInt(currentImage.Width * zoomRatio) + PictureBox1.Width
                 End If
             End If
 
@@ -508,8 +508,8 @@ Public Shared Sub SHChangeNotify(ByVal wEventId As Integer, ByVal uFlags As Inte
             If (drawRectangle.Y < 0) And (PictureBox1.Height > drawRectangle.Height) Then
                 drawRectangle.Y = 0
             Else
-                If (drawRectangle.Y < (-CType(Math.Round(currentImage.Height * zoomRatio), Integer) + PictureBox1.Height)) And (PictureBox1.Height < drawRectangle.Height) Then
-                    drawRectangle.Y = -CType(Math.Round(currentImage.Height * zoomRatio), Integer) + PictureBox1.Height
+                If (drawRectangle.Y < (-CInt(currentImage.Height * zoomRatio) + PictureBox1.Height)) And (PictureBox1.Height < drawRectangle.Height) Then
+                    drawRectangle.Y = -CInt(currentImage.Height * zoomRatio) + PictureBox1.Height
                 End If
             End If
 
